@@ -9,7 +9,10 @@ Friend Class frmMain
 
 	'API declarations
 	Private Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
-	Private Declare Function GetTickCount Lib "kernel32" () As Integer
+	' Milliseconds since the system started, as kernel32's GetTickCount.
+	Private Function GetTickCount() As Integer
+		Return Environment.TickCount
+	End Function
 	Private Declare Function BeepAPI Lib "kernel32" Alias "Beep" (ByVal dwFrequency As Integer, ByVal dwMilliseconds As Integer) As Integer
 
 	''' <summary>
