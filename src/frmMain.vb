@@ -907,12 +907,12 @@ Friend Class frmMain
 			If Y < 0 Then
 				angleA = PI - angleA
 			End If
-			If X > 0 Then
-				angleA = PI * 2 - angleA
-			End If
-
-			angleB = angleA / Rad
 		End If
+		If X > 0 Then
+			angleA = PI * 2 - angleA
+		End If
+
+		angleB = angleA / Rad
 
 		Return angleB
 
