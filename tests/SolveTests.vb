@@ -17,17 +17,20 @@ Public Class SkyFixture
     WriteImage(Path.Combine(Folder, "noxpixsz.fit"), stars, 30, False)
 
     EmptyStore()
-    RunMainWindow(Sub(form)
-                    form.TextRefFov.Text = "20"
-                    form.TextLowDec.Text = "19.9"
-                    form.TextHighDec.Text = "20.1"
-                    form.TextCatalogPath.Text = CatalogFolder
-                    form.ComboBoxCatalog.SelectedIndex = 1
-                    form.ButtonCreateDatabase.PerformClick()
-                  End Sub)
+    RunMainWindow(AddressOf CreateDatabase)
     Database = Path.Combine(Folder, "ShapeIndex20_10.sdf")
     If File.Exists(Path.Combine(StoreFolder, "ShapeIndex20_10.sdf")) Then File.Copy(Path.Combine(StoreFolder, "ShapeIndex20_10.sdf"), Database)
     DatabaseLog = File.ReadAllText(Path.Combine(StoreFolder, "logfile_20_10.txt"))
+  End Sub
+
+  ''' <summary>Create Database for a 20 arcmin field over Dec 19.9 to 20.1.</summary>
+  Friend Sub CreateDatabase(ByVal form As frmMain)
+    form.TextRefFov.Text = "20"
+    form.TextLowDec.Text = "19.9"
+    form.TextHighDec.Text = "20.1"
+    form.TextCatalogPath.Text = CatalogFolder
+    form.ComboBoxCatalog.SelectedIndex = 1
+    form.ButtonCreateDatabase.PerformClick()
   End Sub
 
   ''' <summary>A home folder whose store holds the settings and, if asked, the database.</summary>
@@ -56,6 +59,21 @@ Public Class SolveTests
     Assert.False(File.Exists(Path.Combine(StoreFolder, "Temp20_10.sdf")))
     Dim shapes As Integer = CInt(Regex.Match(sky.DatabaseLog, "areas with (\d+) shapes").Groups(1).Value)
     Assert.InRange(shapes, 50, 2000)
+  End Sub
+
+  <Fact>
+  Public Sub AbortInTheLogWindowStopsCreateDatabaseAndDeletesThePartialDatabase()
+    EmptyStore()
+
+    RunMainWindow(Sub(form)
+                    AddHandler fLogForm.TextLog.TextChanged, Sub(sender, e)
+                                                               If fLogForm.TextLog.Text.Contains("Current Dec") Then fLogForm.ButtonAbort.PerformClick()
+                                                             End Sub
+                    sky.CreateDatabase(form)
+                  End Sub)
+
+    Assert.Contains("Database Generation aborted by user", File.ReadAllText(Path.Combine(StoreFolder, "logfile_20_10.txt")))
+    Assert.False(File.Exists(Path.Combine(StoreFolder, "ShapeIndex20_10.sdf")))
   End Sub
 
   <Fact>
