@@ -188,12 +188,13 @@ Namespace PinPoint
       WriteFITSString("OBJCTDEC", Sexagesimal(TargetDeclination, "+"))
       Dim header As String = String.Concat(cards) & "END".PadRight(80)
       header = header.PadRight(CInt(Math.Ceiling(header.Length / 2880)) * 2880)
+      Dim headerBytes() As Byte = Text.Encoding.ASCII.GetBytes(header)
       Using output As IO.FileStream = IO.File.Create(fitsPath)
-        Dim headerBytes() As Byte = Text.Encoding.ASCII.GetBytes(header)
         output.Write(headerBytes, 0, headerBytes.Length)
         output.Write(fileBytes, dataStart, fileBytes.Length - dataStart)
       End Using
-      Attach(fitsPath)
+      fileBytes = IO.File.ReadAllBytes(fitsPath)
+      dataStart = headerBytes.Length
     End Sub
 
     ''' <summary>"HH MM SS.SS", seconds to two places.</summary>
