@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' Builds a catalogue patch and images of it, and creates the shape database from it through the
 ''' main window's Create Database button.
