@@ -1809,6 +1809,10 @@ Friend Class frmMain
 			mySqlSourceConnection.Close()
 		Catch ex As SqlCeException
 			MsgBox(ex.Message)
+			' The source stays as it is rather than be replaced by the empty or partial temp file.
+			mySqlSourceConnection.Close()
+			mySqlTempConnection.Close()
+			Exit Sub
 		End Try
 
 		'Now add index on the temp database

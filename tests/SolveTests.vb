@@ -75,6 +75,42 @@ Public Class SolveTests
   End Sub
 
   <Fact>
+  Public Sub CreateDatabaseKeepsTheSourceWhenTheSortCannotReadIt()
+    EmptyStore()
+    Dim source As String = Path.Combine(StoreFolder, "ShapeIndex20_10.sdf")
+    Dim damaged(4095) As Byte
+    Dim damageDone As Boolean = False
+    Dim messageBoxes As Integer = 0
+    ' Closes the message box that reports the failure.
+    Dim closeMessageBox As EventHandler = Sub(sender, e)
+                                            For Each box As Form In Application.OpenForms.OfType(Of Form).Where(Function(f) Not TypeOf f Is frmMain AndAlso Not TypeOf f Is frmLog).ToList()
+                                              messageBoxes += 1
+                                              box.Close()
+                                            Next
+                                          End Sub
+    AddHandler Application.Idle, closeMessageBox
+
+    RunMainWindow(Sub(form)
+                    ' The source turns unreadable once the sort has logged that it starts.
+                    AddHandler fLogForm.TextLog.TextChanged, Sub(sender, e)
+                                                               If damageDone OrElse Not fLogForm.TextLog.Text.Contains("Creating temp database") Then Return
+                                                               File.WriteAllBytes(source, damaged)
+                                                               damageDone = True
+                                                             End Sub
+                    sky.CreateDatabase(form)
+                  End Sub)
+    RemoveHandler Application.Idle, closeMessageBox
+    Dim kept() As Byte = File.ReadAllBytes(source)
+    Dim log As String = File.ReadAllText(Path.Combine(StoreFolder, "logfile_20_10.txt"))
+    ' The temp file the sort leaves would be taken for one that Create Database leaves.
+    EmptyStore()
+
+    Assert.Equal(1, messageBoxes)
+    Assert.Equal(damaged, kept)
+    Assert.DoesNotContain("Database sort and replace complete", log)
+  End Sub
+
+  <Fact>
   Public Sub UnattendedSolveFindsTheCentreAndWritesItIntoTheImage()
     Dim image As String = Path.Combine(sky.Folder, "solved.fit")
     File.Copy(Path.Combine(sky.Folder, "sky.fit"), image)
