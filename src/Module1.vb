@@ -41,9 +41,8 @@ Module Module1
       myLog.WriteEntry(strErrorMessage & exceptionDetail.Message & ControlChars.Lf & ControlChars.Lf & "Stack Trace:" & ControlChars.Lf & exceptionDetail.StackTrace)
     Catch exceptionObj As Exception
       Try
-        MessageBox.Show("Fatal Non-UI Error", _
-        "Fatal Non-UI Error. Could not write the error to the event log. Reason: " _
-        + exceptionObj.Message, MessageBoxButtons.OK, MessageBoxIcon.Stop)
+        MessageBox.Show("Fatal Non-UI Error. Could not write the error to the event log. Reason: " _
+        + exceptionObj.Message, "Fatal Non-UI Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
       Finally
         ' The application exits even when the message box itself fails.
         Application.Exit()
