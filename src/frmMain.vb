@@ -1596,8 +1596,8 @@ Friend Class frmMain
 					' Slides a four-star window one star at a time until shapesPerArea shapes are
 					' stored or the stars run out. Rejected shapes do not count.
 					Do
-						' With 52 stars the last window is stars 48 to 51.
-						If l > starCount - 4 Then Exit Do
+						' With 52 stars the last window is stars 49 to 52.
+						If l > starCount - 3 Then Exit Do
 
 						' Shapes come from four consecutive stars in magnitude order with the
 						' brightest as base. SolveImage orders image stars by brightness the same
