@@ -1253,6 +1253,8 @@ Friend Class frmMain
 
 		End While
 
+		readShape.Close()
+
 		Return foundMatch
 
 	End Function
@@ -1315,6 +1317,8 @@ Friend Class frmMain
 			Exit While
 
 		End While
+
+		readShape.Close()
 
 		Return foundMatch
 

@@ -81,7 +81,6 @@ Namespace System.Data.SqlServerCe
 
   Public Class SqlCeCommand
     Private ReadOnly command As SqliteCommand
-    Private lastReader As SqliteDataReader
 
     Public Sub New(ByVal sql As String, ByVal connection As SqlCeConnection)
       command = New SqliteCommand(sql, connection.Connection)
@@ -105,19 +104,11 @@ Namespace System.Data.SqlServerCe
     End Function
 
     Public Function ExecuteReader() As SqlCeDataReader
-      Return New SqlCeDataReader(Execute())
+      Return New SqlCeDataReader(Guard(Function() command.ExecuteReader()))
     End Function
 
     Public Function ExecuteResultSet(ByVal options As ResultSetOptions) As SqlCeResultSet
-      Return New SqlCeResultSet(Execute())
-    End Function
-
-    ' The callers leave a reader open once they have the row they need; running the command
-    ' again closes it, as SQLite allows one open reader a command.
-    Private Function Execute() As SqliteDataReader
-      If lastReader IsNot Nothing Then lastReader.Close()
-      lastReader = Guard(Function() command.ExecuteReader())
-      Return lastReader
+      Return New SqlCeResultSet(Guard(Function() command.ExecuteReader()))
     End Function
   End Class
 
@@ -149,6 +140,10 @@ Namespace System.Data.SqlServerCe
     Public Function Read() As Boolean
       Return Guard(AddressOf reader.Read)
     End Function
+
+    Public Sub Close()
+      reader.Close()
+    End Sub
 
     Default Public ReadOnly Property Item(ByVal ordinal As Integer) As Object
       Get
