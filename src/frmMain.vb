@@ -2097,6 +2097,8 @@ Friend Class frmMain
 
 							If abortSolve Then
 								LogMessage("Plate solve aborted by user @ " & Now)
+								imagePlate.detachFits()
+								sqlCon.Close()
 								Return returnValue
 							End If
 
@@ -2251,6 +2253,7 @@ Friend Class frmMain
 												ShowMessage("Failure - timeout limit reached: " & shapesTested & "+" & shapes4Tested & " shapes tested with " & thirdStarMatches & "+" & shapeMatchCount & " potential matches")
 
 												imagePlate.detachFits()
+												sqlCon.Close()
 
 												Return returnValue
 
