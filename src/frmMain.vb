@@ -1481,6 +1481,8 @@ Friend Class frmMain
 			plate = CreateObject("PinPoint.Plate")
 		Catch
 			ShowMessage("SkySolve requires the Full (paid) version of PinPoint")
+			mySqlCeConnection.Close()
+			logfile.Close()
 			Exit Sub
 		End Try
 
@@ -1492,6 +1494,8 @@ Friend Class frmMain
 			minTargetFov = MinTargetFovUSNOA2_0
 		Else
 			ShowMessage("Unknown catalog type - aborting")
+			mySqlCeConnection.Close()
+			logfile.Close()
 			Exit Sub
 		End If
 		plate.CatalogPath = catalogPath
