@@ -629,54 +629,54 @@ Friend Class frmMain
 	Private Sub QuicksortStarArrayXCoord(ByRef List() As myStarType, ByRef min As Integer, ByRef max As Integer)
 		' Recursive procedure to sort  part of the array 
 		' with limits Min and Max.
-		Dim dim_i_ As Integer, dim_j_ As Integer
-		Dim mid_ As Integer
-		Dim tmp_val_ As myStarType
+		Dim lo As Integer, hi As Integer
+		Dim pivotIndex As Integer
+		Dim pivot As myStarType
 
 		If min >= max Then Exit Sub
 
 		' Pick the dividing value.
-		mid_ = Int((max - min + 1) * Rnd() + min)
-		If mid_ > max Then mid_ = max
+		pivotIndex = Int((max - min + 1) * Rnd() + min)
+		If pivotIndex > max Then pivotIndex = max
 
-		tmp_val_ = List(mid_)
-		List(mid_) = List(min)
+		pivot = List(pivotIndex)
+		List(pivotIndex) = List(min)
 
-		dim_i_ = min
-		dim_j_ = max
+		lo = min
+		hi = max
 		Do
-			' Look down from hi for a value < tmp_val_.
-			Do While List(dim_j_).X >= tmp_val_.X
-				dim_j_ = dim_j_ - 1
-				If dim_j_ <= dim_i_ Then Exit Do
+			' Look down from hi for a value < pivot.
+			Do While List(hi).X >= pivot.X
+				hi = hi - 1
+				If hi <= lo Then Exit Do
 			Loop
-			If dim_j_ <= dim_i_ Then
-				List(dim_i_) = tmp_val_
+			If hi <= lo Then
+				List(lo) = pivot
 				Exit Do
 			End If
 
 			' Swap the lo and hi values.
-			List(dim_i_) = List(dim_j_)
+			List(lo) = List(hi)
 
-			' Look up from lo for a value > tmp_val_.
-			dim_i_ = dim_i_ + 1
-			Do While List(dim_i_).X < tmp_val_.X
-				dim_i_ = dim_i_ + 1
-				If dim_i_ >= dim_j_ Then Exit Do
+			' Look up from lo for a value > pivot.
+			lo = lo + 1
+			Do While List(lo).X < pivot.X
+				lo = lo + 1
+				If lo >= hi Then Exit Do
 			Loop
-			If dim_i_ >= dim_j_ Then
-				dim_i_ = dim_j_
-				List(dim_j_) = tmp_val_
+			If lo >= hi Then
+				lo = hi
+				List(hi) = pivot
 				Exit Do
 			End If
 
 			' Swap the lo and hi values.
-			List(dim_j_) = List(dim_i_)
+			List(hi) = List(lo)
 		Loop
 
 		' Recursively sort the lower and upper subLists.
-		QuicksortStarArray(List, min, dim_i_ - 1)
-		QuicksortStarArray(List, dim_i_ + 1, max)
+		QuicksortStarArray(List, min, lo - 1)
+		QuicksortStarArray(List, lo + 1, max)
 	End Sub
 
 	''' <summary>
@@ -777,106 +777,106 @@ Friend Class frmMain
 	Private Sub QuicksortStarArray(ByRef List() As myStarType, ByRef min As Integer, ByRef max As Integer)
 		' Recursive procedure to sort  part of the array 
 		' with limits Min and Max.
-		Dim dim_i_ As Integer, dim_j_ As Integer
-		Dim mid_ As Integer
-		Dim tmp_val_ As myStarType
+		Dim lo As Integer, hi As Integer
+		Dim pivotIndex As Integer
+		Dim pivot As myStarType
 
 		If min >= max Then Exit Sub
 
 		' Pick the dividing value.
-		mid_ = Int((max - min + 1) * Rnd() + min)
-		If mid_ > max Then mid_ = max
+		pivotIndex = Int((max - min + 1) * Rnd() + min)
+		If pivotIndex > max Then pivotIndex = max
 
-		tmp_val_ = List(mid_)
-		List(mid_) = List(min)
+		pivot = List(pivotIndex)
+		List(pivotIndex) = List(min)
 
-		dim_i_ = min
-		dim_j_ = max
+		lo = min
+		hi = max
 		Do
-			' Look down from hi for a value < tmp_val_.
-			Do While List(dim_j_).Magnitude >= tmp_val_.Magnitude
-				dim_j_ = dim_j_ - 1
-				If dim_j_ <= dim_i_ Then Exit Do
+			' Look down from hi for a value < pivot.
+			Do While List(hi).Magnitude >= pivot.Magnitude
+				hi = hi - 1
+				If hi <= lo Then Exit Do
 			Loop
-			If dim_j_ <= dim_i_ Then
-				List(dim_i_) = tmp_val_
+			If hi <= lo Then
+				List(lo) = pivot
 				Exit Do
 			End If
 
 			' Swap the lo and hi values.
-			List(dim_i_) = List(dim_j_)
+			List(lo) = List(hi)
 
-			' Look up from lo for a value > tmp_val_.
-			dim_i_ = dim_i_ + 1
-			Do While List(dim_i_).Magnitude < tmp_val_.Magnitude
-				dim_i_ = dim_i_ + 1
-				If dim_i_ >= dim_j_ Then Exit Do
+			' Look up from lo for a value > pivot.
+			lo = lo + 1
+			Do While List(lo).Magnitude < pivot.Magnitude
+				lo = lo + 1
+				If lo >= hi Then Exit Do
 			Loop
-			If dim_i_ >= dim_j_ Then
-				dim_i_ = dim_j_
-				List(dim_j_) = tmp_val_
+			If lo >= hi Then
+				lo = hi
+				List(hi) = pivot
 				Exit Do
 			End If
 
 			' Swap the lo and hi values.
-			List(dim_j_) = List(dim_i_)
+			List(hi) = List(lo)
 		Loop
 
 		' Recursively sort the lower and upper subLists.
-		QuicksortStarArray(List, min, dim_i_ - 1)
-		QuicksortStarArray(List, dim_i_ + 1, max)
+		QuicksortStarArray(List, min, lo - 1)
+		QuicksortStarArray(List, lo + 1, max)
 	End Sub
 
 	Private Sub QuicksortStarArrayReverse(ByRef List() As myStarType, ByRef min As Integer, ByRef max As Integer)
 		' Recursive procedure to sort  part of the array 
 		' with limits Min and Max.
-		Dim dim_i_ As Integer, dim_j_ As Integer
-		Dim mid_ As Integer
-		Dim tmp_val_ As myStarType
+		Dim lo As Integer, hi As Integer
+		Dim pivotIndex As Integer
+		Dim pivot As myStarType
 
 		If min >= max Then Exit Sub
 
 		' Pick the dividing value.
-		mid_ = Int((max - min + 1) * Rnd() + min)
+		pivotIndex = Int((max - min + 1) * Rnd() + min)
 
-		tmp_val_ = List(mid_)
-		List(mid_) = List(min)
+		pivot = List(pivotIndex)
+		List(pivotIndex) = List(min)
 
-		dim_i_ = min
-		dim_j_ = max
+		lo = min
+		hi = max
 		Do
-			' Look down from hi for a value < tmp_val_.
-			Do While List(dim_j_).Magnitude >= tmp_val_.Magnitude
-				dim_j_ = dim_j_ - 1
-				If dim_j_ <= dim_i_ Then Exit Do
+			' Look down from hi for a value < pivot.
+			Do While List(hi).Magnitude >= pivot.Magnitude
+				hi = hi - 1
+				If hi <= lo Then Exit Do
 			Loop
-			If dim_j_ <= dim_i_ Then
-				List(dim_i_) = tmp_val_
+			If hi <= lo Then
+				List(lo) = pivot
 				Exit Do
 			End If
 
 			' Swap the lo and hi values.
-			List(dim_i_) = List(dim_j_)
+			List(lo) = List(hi)
 
-			' Look up from lo for a value > tmp_val_.
-			dim_i_ = dim_i_ + 1
-			Do While List(dim_i_).Magnitude < tmp_val_.Magnitude
-				dim_i_ = dim_i_ + 1
-				If dim_i_ >= dim_j_ Then Exit Do
+			' Look up from lo for a value > pivot.
+			lo = lo + 1
+			Do While List(lo).Magnitude < pivot.Magnitude
+				lo = lo + 1
+				If lo >= hi Then Exit Do
 			Loop
-			If dim_i_ >= dim_j_ Then
-				dim_i_ = dim_j_
-				List(dim_j_) = tmp_val_
+			If lo >= hi Then
+				lo = hi
+				List(hi) = pivot
 				Exit Do
 			End If
 
 			' Swap the lo and hi values.
-			List(dim_j_) = List(dim_i_)
+			List(hi) = List(lo)
 		Loop
 
 		' Recursively sort the lower and upper subLists.
-		QuicksortStarArray(List, min, dim_i_ - 1)
-		QuicksortStarArray(List, dim_i_ + 1, max)
+		QuicksortStarArray(List, min, lo - 1)
+		QuicksortStarArray(List, lo + 1, max)
 	End Sub
 
 	''' <summary>
