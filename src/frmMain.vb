@@ -123,21 +123,11 @@ Friend Class frmMain
 	End Function
 
 	Function cosdeg(ByVal angle As Double) As Double
-		Dim returnValue As Double
-
-		returnValue = Math.Cos(angle * Rad)
-
-		Return returnValue
-
+		Return Math.Cos(angle * Rad)
 	End Function
 
 	Function sindeg(ByVal angle As Double) As Double
-		Dim returnValue As Double
-
-		returnValue = Math.Sin(angle * Rad)
-
-		Return returnValue
-
+		Return Math.Sin(angle * Rad)
 	End Function
 
 	''' <summary>
@@ -159,7 +149,6 @@ Friend Class frmMain
 	''' </summary>
 	Public Function CalcArea(ByVal startAngle As Double, ByVal endAngle As Double) As Double
 
-		Dim area As Double
 		Dim area1 As Double
 		Dim area2 As Double
 		Dim angle1 As Double
@@ -180,9 +169,7 @@ Friend Class frmMain
 			area2 = (4 * PI) - 2 * PI * (1 - cosdeg(180 - angle2))
 		End If
 
-		area = area2 - area1
-
-		CalcArea = area
+		CalcArea = area2 - area1
 
 	End Function
 
@@ -338,7 +325,6 @@ Friend Class frmMain
 	Public Function BrowseForFile(ByRef startPath As String) As String
 
 		Dim commonDialog
-		Dim fileName As String
 		Dim filter As String
 
 		'Set the filter
@@ -708,12 +694,10 @@ Friend Class frmMain
 		Dim lastX As Single
 		Dim lastY As Single
 		Dim lastNum As Single
-		Dim lastBreightness As Single
 
 		lastX = List(0).X
 		lastY = List(0).Y
 		lastNum = 0
-		lastBreightness = List(0).Magnitude
 
 		Call LogMessage("Removing duplicate stars with a separation of < " & minDist & " pixels")
 
@@ -727,14 +711,12 @@ Friend Class frmMain
 					lastX = List(i).X 'Keep the X-coord of the brighter star
 					lastY = List(i).Y 'Keep the Y-coord of the brighter star
 					lastNum = i
-					lastBreightness = List(i).Magnitude
 				End If
 				duplicateStarCount = duplicateStarCount + 1
 			Else
 				lastX = List(i).X
 				lastY = List(i).Y
 				lastNum = i
-				lastBreightness = List(i).Magnitude
 			End If
 		Next
 	End Sub
@@ -898,7 +880,6 @@ Friend Class frmMain
 	Public Function CalcAngle(ByRef X As Single, ByRef Y As Single) As Single
 		'calculates the angle from pos vert axis , while up is 0 degrees right is 90 etc.  get range of 0 to 359.99999
 		Dim angleA As Single
-		Dim angleB As Single
 
 		If Abs(Y) < 0.0001 Then
 			angleA = PI / 2
@@ -912,9 +893,7 @@ Friend Class frmMain
 			angleA = PI * 2 - angleA
 		End If
 
-		angleB = angleA / Rad
-
-		Return angleB
+		Return angleA / Rad
 
 	End Function
 
@@ -1001,11 +980,7 @@ Friend Class frmMain
 	End Sub
 
 	Public Function GetDistance(ByVal Ax As Double, ByVal Ay As Double, ByVal Bx As Double, ByVal By As Double) As Double
-		Dim distance As Double
-
-		distance = Math.Sqrt((Ax - Bx) ^ 2 + (Ay - By) ^ 2)
-
-		Return distance
+		Return Math.Sqrt((Ax - Bx) ^ 2 + (Ay - By) ^ 2)
 	End Function
 
 	''' <summary>
@@ -1191,7 +1166,6 @@ Friend Class frmMain
 
 		Dim readShape As SqlCeDataReader
 		Dim readShapeBuffer As myShapeType
-		Dim matchCount As Integer
 
 		' Folding by the sign of alpha, as the rows were written, lets a mirror-imaged shape match
 		' too. Sign counts zero as positive on both sides.
@@ -1229,12 +1203,9 @@ Friend Class frmMain
 		selectCMD.Parameters(9).Value = upperAlpha2
 
 		readShape = selectCMD.ExecuteReader
-		matchCount = 0
 		' Only the first row returned is used. The query has no ORDER BY, so which of several
 		' candidates comes back is left to the database engine.
 		While readShape.Read()
-			matchCount = matchCount + 1
-
 			readShapeBuffer.baseRA = CDbl(readShape.Item(0))
 			readShapeBuffer.baseDec = CDbl(readShape.Item(1))
 			readShapeBuffer.baseToA = CSng(readShape.Item(2))
@@ -1274,7 +1245,6 @@ Friend Class frmMain
 
 		Dim readShape As SqlCeDataReader
 		Dim readShapeBuffer As myShapeType
-		Dim matchCount As Integer
 
 		lowerSigma = shape3.sigma * (1 - sigmaThreshold)
 		upperSigma = shape3.sigma * (1 + sigmaThreshold)
@@ -1296,10 +1266,7 @@ Friend Class frmMain
 		selectCMD.Parameters(5).Value = upperDistance
 
 		readShape = selectCMD.ExecuteReader
-		matchCount = 0
 		While readShape.Read()
-			matchCount = matchCount + 1
-
 			readShapeBuffer.baseRA = CDbl(readShape.Item(0))
 			readShapeBuffer.baseDec = CDbl(readShape.Item(1))
 			readShapeBuffer.baseToA = CSng(readShape.Item(2))
@@ -1879,7 +1846,6 @@ Friend Class frmMain
 		Dim imageFraction As Single
 		Dim targetFov As Single
 		Dim indexFOV As Single
-		Dim chosenIndex As Integer
 		Dim sortedList(,) As Object
 		Dim tempInteger As Integer
 		Dim shape3 As myShapeType
@@ -1919,7 +1885,6 @@ Friend Class frmMain
 		Dim startTickCount As Single
 		Dim endTickCount As Single
 
-		Dim returnValue As Boolean
 
 		abortSolve = False
 
@@ -1928,7 +1893,7 @@ Friend Class frmMain
 		' Check file exists first
 		If Not (FileExists(imagePath)) Then
 			ShowMessage("File '" & imagePath & "' not found - aborting solve")
-			Return returnValue
+			Return False
 		End If
 
 		' geometryTolerance scales both thresholds: 1 gives 0.1° and 0.5%, 2 gives 0.2° and 1%.
@@ -1947,8 +1912,7 @@ Friend Class frmMain
 
 		If imageStarCount = 0 Then
 			LogMessage("Failed to find any image stars")
-			returnValue = False
-			Return returnValue
+			Return False
 		End If
 
 		LogMessage("Thresholds: sigma=" & sigmaThreshold & " alpha=" & alphaDeltaThreshold & " dist=" & distanceThreshold & " geom=" & geometryTolerance & " imageSigma=" & pinpointSigma)
@@ -2026,13 +1990,13 @@ Friend Class frmMain
 
 		If bestFov = 99999 Then
 			ShowMessage("We didn't manage to select an appropriate reference database for an image fov of " & imageFov & " arcmins, aborting solve")
-			Return returnValue
+			Return False
 		End If
 
-		indexFOV = Int(sortedList(bestIndex, 0))
+		indexFOV = sortedList(bestIndex, 0)
 		LogMessage("Selected index file for Image fov of " & indexFOV)
 
-		targetFov = Int(sortedList(bestIndex, 2))
+		targetFov = sortedList(bestIndex, 2)
 		imageFraction = indexFOV / targetFov
 
 		LogMessage("Reference Index fov = " & targetFov)
@@ -2040,9 +2004,7 @@ Friend Class frmMain
 		' Caps each engine solve attempt; one attempt runs per four-star match.
 		imagePlate.MaxSolveTime = 12
 
-		chosenIndex = bestIndex
-
-		sourcePath = GetStorePath() & sortedList(chosenIndex, 1)
+		sourcePath = GetStorePath() & sortedList(bestIndex, 1)
 
 		LogMessage("Using database: " & sourcePath)
 
@@ -2103,7 +2065,7 @@ Friend Class frmMain
 								LogMessage("Plate solve aborted by user @ " & Now)
 								imagePlate.detachFits()
 								sqlCon.Close()
-								Return returnValue
+								Return False
 							End If
 
 							If GetDistance(imageStarArray(u).X, imageStarArray(u).Y, imageStarArray(t).X, imageStarArray(t).Y) <= linear_dist_image And GetDistance(imageStarArray(v).X, imageStarArray(v).Y, imageStarArray(t).X, imageStarArray(t).Y) <= linear_dist_image Then
@@ -2230,8 +2192,7 @@ Friend Class frmMain
 															imagePlate.updatefits()
 															imagePlate.detachFits()
 															sqlCon.Close()
-															returnValue = True
-															Return returnValue
+															Return True
 														End If
 
 														LogMessage("")
@@ -2259,7 +2220,7 @@ Friend Class frmMain
 												imagePlate.detachFits()
 												sqlCon.Close()
 
-												Return returnValue
+												Return False
 
 											End If
 										Next
@@ -2288,7 +2249,7 @@ Friend Class frmMain
 		' close the connection
 		sqlCon.Close()
 
-		Return returnValue
+		Return False
 
 	End Function
 
@@ -2357,8 +2318,6 @@ Friend Class frmMain
 	End Sub
 
 	Private Sub SolveImageFile(ByRef imagePath As String)
-		Dim success As Boolean
-
 		' Each solve overwrites logfile.txt.
 		Dim file As New StreamWriter(GetStorePath() & "logfile.txt")
 
@@ -2377,7 +2336,7 @@ Friend Class frmMain
 
 		LogMessage("SkySolve by Sam Example (sam@mail.example) - Version " & AppVersion)
 
-		success = SolveImage(imagePath, timeLimit)
+		SolveImage(imagePath, timeLimit)
 
 		logfile.Close()
 
