@@ -1295,13 +1295,13 @@ Friend Class frmMain
 
 		Dim insertCMD As SqlCeCommand
 
-		Dim plateInserted As Boolean
+		Dim maxMagRaised As Boolean
 
 		Dim mySqlCeConnection As SqlCeConnection
 		Dim indexFileName As String
 		Dim areaidx As Integer
 		Dim startTime As Date
-		Dim formerEndTime As Date
+		Dim completionTime As Date
 
 		Dim i As Double
 		Dim j As Double
@@ -1313,7 +1313,7 @@ Friend Class frmMain
 		Dim endRA As Double
 		Dim recheck As Boolean
 		Dim rejectedShapeCount As Short
-		Dim starIndex As Single
+		Dim areaShapeCount As Single
 
 		Dim fileCommand As String
 		Dim Engine As SqlCeEngine
@@ -1334,9 +1334,9 @@ Friend Class frmMain
 
 		Dim signAlpha As Integer
 
-		Dim previousPercentComp As Single
-		Dim catalogDecStepHoriz As Double
-		Dim catalogDecStepVert As Double
+		Dim lastLoggedDec As Single
+		Dim catalogDecStep As Double
+		Dim catalogRAStep As Double
 
 		Dim areaCovered As Single
 
@@ -1490,47 +1490,47 @@ Friend Class frmMain
 		areaidx = 0
 
 		If imageFraction <= 0.5 Then
-			catalogDecStepVert = targetFov / 60 / 15
-			catalogDecStepHoriz = targetFov / 60
+			catalogRAStep = targetFov / 60 / 15
+			catalogDecStep = targetFov / 60
 		Else
-			catalogDecStepVert = ((targetFov * 2) - imageFov) / 60 / 15
-			catalogDecStepHoriz = ((targetFov * 2) - imageFov) / 60
+			catalogRAStep = ((targetFov * 2) - imageFov) / 60 / 15
+			catalogDecStep = ((targetFov * 2) - imageFov) / 60
 		End If
 
 		' The Dec step in degrees is (imageFov − targetFov) / 60, e.g. 18 and 9 arcmin give 0.15°.
 		' The RA step is that divided by 15, degrees to hours.
-		catalogDecStepHoriz = ((imageFov / targetFov) - 1) * targetFov / 60
-		catalogDecStepVert = catalogDecStepHoriz / 15
+		catalogDecStep = ((imageFov / targetFov) - 1) * targetFov / 60
+		catalogRAStep = catalogDecStep / 15
 
 		Call LogMessage("Starting index generation for image fov = " & imageFov & " @ " & Now)
 		Call LogMessage("startDec=" & startDec & " endDec=" & endDec)
 		Call LogMessage("imageFov=" & imageFov & " imageFraction=" & imageFraction & " targetFov=" & targetFov)
-		Call LogMessage("RA step = " & catalogDecStepVert & "  Dec step = " & catalogDecStepHoriz)
+		Call LogMessage("RA step = " & catalogRAStep & "  Dec step = " & catalogDecStep)
 
-		previousPercentComp = -1000
+		lastLoggedDec = -1000
 		startTime = Now
 		startTimeTicks = GetTickCount()
 
-		For j = startDec To endDec Step catalogDecStepHoriz
-			' previousPercentComp starts at −1000 so the first row is logged. After that a line is
+		For j = startDec To endDec Step catalogDecStep
+			' lastLoggedDec starts at −1000 so the first row is logged. After that a line is
 			' logged every 5 degrees of Dec.
-			If j - previousPercentComp >= 5 Then
+			If j - lastLoggedDec >= 5 Then
 				' fraction of the total area covered so far
 				areaCovered = CalcArea(startDec, j) / CalcArea(startDec, endDec)
 				If areaCovered > 0 Then
 					' Elapsed ms over the fraction done projects the total: 25% after 60,000 ms
 					' gives an end 240,000 ms after startTime.
-					formerEndTime = startTime.AddMilliseconds((((GetTickCount() - startTimeTicks) / areaCovered)))
-					Call LogMessage("Current Dec = " & Int(j) & " @ " & Now & ",  Progress=" & Int(100 * areaCovered) & "%, Completion @ " & formerEndTime)
+					completionTime = startTime.AddMilliseconds((GetTickCount() - startTimeTicks) / areaCovered)
+					Call LogMessage("Current Dec = " & Int(j) & " @ " & Now & ",  Progress=" & Int(100 * areaCovered) & "%, Completion @ " & completionTime)
 				Else
 					Call LogMessage("Current Dec = " & Int(j) & " @ " & Now & ",  Progress=" & Int(100 * areaCovered) & "%")
 				End If
-				previousPercentComp = j
+				lastLoggedDec = j
 			End If
 			i = startRA
 			Do
 				areaidx = areaidx + 1
-				plateInserted = False
+				maxMagRaised = False
 
 				'Adjust the magnitude limit until the star count is reasonable
 				Do
@@ -1540,8 +1540,8 @@ Friend Class frmMain
 					If (starCount < targetStarCount) And (maxMag < 22) Then
 						maxMag = maxMag + 1
 						recheck = True
-						plateInserted = True
-					ElseIf (starCount > (targetStarCount * tailShapeScanLimit)) And (maxMag > 1) And Not (plateInserted) Then
+						maxMagRaised = True
+					ElseIf (starCount > (targetStarCount * tailShapeScanLimit)) And (maxMag > 1) And Not (maxMagRaised) Then
 						maxMag = maxMag - 1
 						recheck = True
 					End If
@@ -1566,7 +1566,7 @@ Friend Class frmMain
 					' Star Sort Algorithim
 					QuicksortStarArray(starArray, 1, starCount)
 					rejectedShapeCount = 0
-					starIndex = 0
+					areaShapeCount = 0
 					l = 1
 					' Slides a four-star window one star at a time until shapesPerArea shapes are
 					' stored or the stars run out. Rejected shapes do not count.
@@ -1605,13 +1605,13 @@ Friend Class frmMain
 								MsgBox(ex.Message)
 							End Try
 							'incr counter
-							starIndex = starIndex + 1
+							areaShapeCount = areaShapeCount + 1
 							shapeCount = shapeCount + 1
 						Else
 							rejectedShapeCount = rejectedShapeCount + 1
 						End If
 						l = l + 1
-					Loop While starIndex < shapesPerArea
+					Loop While areaShapeCount < shapesPerArea
 				End If
 
 				' Abort is checked once per area. The partial database is deleted so the scan in
@@ -1640,7 +1640,7 @@ Friend Class frmMain
 				Else
 					' Dividing by cos(Dec) keeps the step on the sky constant: 0.01 h at the
 					' equator becomes 0.02 h at Dec 60.
-					i = i + (catalogDecStepVert / (Math.Abs(Math.Cos((j) * Rad))))
+					i = i + (catalogRAStep / (Math.Abs(Math.Cos((j) * Rad))))
 				End If
 			Loop While i < endRA
 		Next
