@@ -1846,8 +1846,8 @@ Friend Class frmMain
 		Dim imageFraction As Single
 		Dim targetFov As Single
 		Dim indexFOV As Single
-		Dim sortedList(,) As Object
-		Dim tempInteger As Integer
+		Dim indexFiles(,) As Object
+		Dim indexFileCount As Integer
 		Dim shape3 As myShapeType
 		Dim imageStarArray() As myStarType
 		Dim imageStarCount As Integer
@@ -1866,8 +1866,8 @@ Friend Class frmMain
 		Dim tailShapeScanCount As Single
 		Dim tailStarLimit As Integer
 		Dim linear_dist_image As Single
-		Dim ra_deg_temp As Single
-		Dim dec_deg_temp As Single
+		Dim baseStarAngle As Single
+		Dim positionAngle As Single
 		Dim ImageRotationAngle As Single
 		Dim Star_Y_Dist As Single
 		Dim Star_X_Dist As Single
@@ -1938,21 +1938,21 @@ Friend Class frmMain
 		theFolder = fso.GetFolder(GetStorePath)
 
 		Dim Middle As String
-		Dim indexOf_ As Integer
+		Dim underscorePosition As Integer
 
 		' Columns: 0 is the image fov, 1 the file name, 2 the target fov, all parsed from names
 		' like ShapeIndex18_9.sdf. There Middle is "18_9.sdf" with "_" at position 3, giving 18
 		' and 9.
-		ReDim sortedList(100, 3)
-		tempInteger = 0
+		ReDim indexFiles(100, 3)
+		indexFileCount = 0
 		For Each myFile In theFolder.Files
 			If Strings.Left(myFile.Name, 10) = "ShapeIndex" Then
 				Middle = Mid(myFile.name, 11)
-				indexOf_ = InStr(1, Middle, "_")
-				sortedList(tempInteger, 0) = CInt(Strings.Left(Middle, indexOf_ - 1))
-				sortedList(tempInteger, 1) = myFile.Name
-				sortedList(tempInteger, 2) = CInt(Mid(Middle, indexOf_ + 1, Len(Middle) - 4 - indexOf_))
-				tempInteger = tempInteger + 1
+				underscorePosition = InStr(1, Middle, "_")
+				indexFiles(indexFileCount, 0) = CInt(Strings.Left(Middle, underscorePosition - 1))
+				indexFiles(indexFileCount, 1) = myFile.Name
+				indexFiles(indexFileCount, 2) = CInt(Mid(Middle, underscorePosition + 1, Len(Middle) - 4 - underscorePosition))
+				indexFileCount = indexFileCount + 1
 			End If
 		Next
 
@@ -1969,15 +1969,15 @@ Friend Class frmMain
 		' Among databases whose image fov is at most 10% above the image's, the nearest is
 		' preferred. E.g. for 20 arcmin, 18 beats 30 because 30 > 22. If none qualifies, the
 		' smallest database is used.
-		For i = 0 To tempInteger - 1
-			If sortedList(i, 0) <= imageFov * 1.1 Then
-				If Math.Abs(sortedList(i, 0) - imageFov) < bestFov Then
-					bestFov = CInt(Math.Abs(sortedList(i, 0) - imageFov))
+		For i = 0 To indexFileCount - 1
+			If indexFiles(i, 0) <= imageFov * 1.1 Then
+				If Math.Abs(indexFiles(i, 0) - imageFov) < bestFov Then
+					bestFov = CInt(Math.Abs(indexFiles(i, 0) - imageFov))
 					bestIndex = i
 				End If
 			End If
-			If sortedList(i, 0) < bestCandFov Then
-				bestCandFov = sortedList(i, 0)
+			If indexFiles(i, 0) < bestCandFov Then
+				bestCandFov = indexFiles(i, 0)
 				bestCandIndex = i
 			End If
 		Next
@@ -1993,10 +1993,10 @@ Friend Class frmMain
 			Return False
 		End If
 
-		indexFOV = sortedList(bestIndex, 0)
+		indexFOV = indexFiles(bestIndex, 0)
 		LogMessage("Selected index file for Image fov of " & indexFOV)
 
-		targetFov = sortedList(bestIndex, 2)
+		targetFov = indexFiles(bestIndex, 2)
 		imageFraction = indexFOV / targetFov
 
 		LogMessage("Reference Index fov = " & targetFov)
@@ -2004,7 +2004,7 @@ Friend Class frmMain
 		' Caps each engine solve attempt; one attempt runs per four-star match.
 		imagePlate.MaxSolveTime = 12
 
-		sourcePath = GetStorePath() & sortedList(bestIndex, 1)
+		sourcePath = GetStorePath() & indexFiles(bestIndex, 1)
 
 		LogMessage("Using database: " & sourcePath)
 
@@ -2117,8 +2117,8 @@ Friend Class frmMain
 															ImageRotationAngle = 360 - ImageRotationAngle
 														End If
 
-														dec_deg_temp = 360 - ImageRotationAngle
-														LogMessage("Image Position Angle = " & dec_deg_temp)
+														positionAngle = 360 - ImageRotationAngle
+														LogMessage("Image Position Angle = " & positionAngle)
 
 														' Offsets of the base star from the frame centre,
 														' named for their roles after rotation. The column
@@ -2132,9 +2132,9 @@ Friend Class frmMain
 														End If
 														' Direction of the base star from the centre, 0 to
 														' 360 degrees, added to the rotation.
-														ra_deg_temp = arctandeg(Star_Y_Dist, Star_X_Dist)
+														baseStarAngle = arctandeg(Star_Y_Dist, Star_X_Dist)
 
-														ImageRotationAngle = ImageRotationAngle + ra_deg_temp
+														ImageRotationAngle = ImageRotationAngle + baseStarAngle
 
 														' work out distance from centre of frame to found star
 														Star_dist = Math.Sqrt((Star_Y_Dist * Star_Y_Dist) + (Star_X_Dist * Star_X_Dist))
@@ -2198,9 +2198,9 @@ Friend Class frmMain
 														LogMessage("")
 
 													End If
-													' Gives up on this three-star shape after 10 valid
-													' four-star shapes, the value of tailShapeScanLimit.
-													If tailShapeScanCount = 10 Then Exit For
+													' Gives up on this three-star shape after
+													' tailShapeScanLimit valid four-star shapes.
+													If tailShapeScanCount = tailShapeScanLimit Then Exit For
 												End If
 											End If
 											' The time limit is checked only here, inside the
