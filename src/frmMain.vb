@@ -134,12 +134,12 @@ Friend Class frmMain
 	''' Returns 0 to 360 instead of Atan2's −180..180.
 	''' </summary>
 	Function arctandeg(ByVal opposite As Double, ByVal adjacent As Double) As Double
-		Dim arcSine As Double
-		arcSine = Math.Atan2(opposite, adjacent) / Rad
-		If arcSine < 0 Then
-			arcSine = arcSine + 360
+		Dim angle As Double
+		angle = Math.Atan2(opposite, adjacent) / Rad
+		If angle < 0 Then
+			angle = angle + 360
 		End If
-		Return arcSine
+		Return angle
 	End Function
 
 	''' <summary>
@@ -467,7 +467,7 @@ Friend Class frmMain
 
 		Dim starSearchSuccess As Boolean
 		Dim i As Short
-		Dim selectedStar
+		Dim imageStars
 
 		' Every early exit leaves starCount at 0, which SolveImage treats as no stars found.
 		starCount = 0
@@ -584,15 +584,15 @@ Friend Class frmMain
 		' 1-based; slot 0 stays empty and seeds RemoveDuplicateStars.
 		ReDim imageStarArray(starCount)
 
-		selectedStar = imagePlate.imagestars
+		imageStars = imagePlate.imagestars
 
 		'Get the image stars (*flux/magnitude, ra, dec, X, Y*)
 		For i = 1 To starCount
 			' Magnitude holds raw flux here, so larger is brighter, the reverse of catalogue
 			' magnitudes.
-			imageStarArray(i).Magnitude = selectedStar(i).RawFlux 'Image star flux
-			imageStarArray(i).X = selectedStar(i).X 'Image star X-coordinate
-			imageStarArray(i).Y = selectedStar(i).Y 'Image star Y-coordinate
+			imageStarArray(i).Magnitude = imageStars(i).RawFlux 'Image star flux
+			imageStarArray(i).X = imageStars(i).X 'Image star X-coordinate
+			imageStarArray(i).Y = imageStars(i).Y 'Image star Y-coordinate
 		Next i
 
 		Call LogMessage("Image star count total = " & starCount)
